@@ -1,0 +1,112 @@
+Imports System.ComponentModel
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports maxUtilitarios.Extensoes
+
+
+''' <summary>
+''' Serves one status request per worker run on TCP port 4040. The timer starts the worker, and the
+''' worker blocks in Accept until a client connects.
+''' </summary>
+Public Class csServerSocket
+
+    Dim oMain As frmMain
+
+    Dim bwPS2 As BackgroundWorker
+    Dim tmPS2 As Timer
+
+    Dim clientSocket As System.Net.Sockets.Socket
+	Dim serverSocket As System.Net.Sockets.Socket
+	Dim html As String = "<html><head><title>Web Server Test</title></head><body>{0}</body></html>"
+	Dim htmlHeader As String = "HTTP/1.0 200 OK" & ChrW(13) & ChrW(10) & "Server: WebServer 1.0" & ChrW(13) & ChrW(10) & "Content-Length: {0}Content-Type: text/html" & ChrW(13) & ChrW(10) & ChrW(13) & ChrW(10)
+	Dim htmlByte() As Byte = Nothing
+    Dim cRet As String = ""
+
+    Private Sub bwPS2_DoWork(sender As Object, e As DoWorkEventArgs)
+        cRet = "Desativado"
+
+        clientSocket = serverSocket.Accept()
+
+        Try
+            Dim receivedBytes(1024) As Byte
+            Dim cTokRec As String
+
+            ' The buffer holds 1025 bytes and is read once, so a longer request is cut off.
+            clientSocket.Receive(receivedBytes, receivedBytes.Length, 0)
+
+            cTokRec = Encoding.ASCII.GetString(receivedBytes)
+
+            ' The word "Replica" may appear anywhere in the request. Any other request is answered
+            ' with "Chave invalida.".
+            If cTokRec.Contains("Replica") Then
+                ' When Replication is Nothing, the reply stays "Desativado".
+                If oMain.Replication IsNot Nothing Then
+                    If oMain.Replication.mxEnabled Then
+                        cRet = "Replicacao inativa"
+                    Else
+                        cRet = "Replicacao ativa"
+                    End If
+                End If
+            Else
+                cRet = "Chave invalida."
+            End If
+
+        Catch ex As Exception
+            cRet = ex.Message
+        End Try
+
+        Dim cHtml = htmlHeader & " " & String.Format(html, cRet)
+        cHtml = String.Format(cHtml, cHtml.Length)
+        htmlByte = System.Text.Encoding.ASCII.GetBytes(cHtml)
+        ' Seems like all browsers want the header in the content length, so I add it.
+        clientSocket.Send(htmlByte, 0, htmlByte.Length, SocketFlags.DontRoute)
+        ' This will disconnect from the client and make the browser fill the page.
+        clientSocket.Disconnect(False)
+
+        clientSocket = Nothing
+    End Sub
+
+    Private Sub bwPS2_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs)
+    End Sub
+
+    Private Sub tmPS2_Tick(sender As Object, e As EventArgs)
+        ' The timer is disabled before the worker starts, because RunWorkerAsync throws if the
+        ' worker is still busy.
+        tmPS2.Enabled = False
+
+        bwPS2.RunWorkerAsync()
+    End Sub
+
+    Public Sub New(cIP As String, oForm As Form)
+		Try
+            oMain = oForm
+            serverSocket = New System.Net.Sockets.Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
+
+            serverSocket.Bind(New IPEndPoint(IPAddress.Parse(cIP), 4040))
+            serverSocket.Listen(100)
+
+            serverSocket.ReceiveTimeout = 5000
+            serverSocket.SendTimeout = 5000
+
+            oForm.Text = "csUtility - Web Server Started ..." & "[" & cIP & ":" & "4040" & "]"
+        Catch ex As Exception
+            oForm.Text = "csUtility"
+        End Try
+    End Sub
+
+    Public Sub IniciarProcesso()
+        ' Under a debugger the listener is never served.
+        If Not Debugger.IsAttached Then
+            tmPS2 = New Timer
+            bwPS2 = New BackgroundWorker()
+
+            tmPS2.Interval = 1000
+            AddHandler tmPS2.Tick, AddressOf tmPS2_Tick
+            AddHandler bwPS2.DoWork, AddressOf bwPS2_DoWork
+            AddHandler bwPS2.RunWorkerCompleted, AddressOf bwPS2_RunWorkerCompleted
+
+            tmPS2.Start()
+        End If
+    End Sub
+End Class
