@@ -5,6 +5,9 @@ Imports maxUtilitarios.Extensoes
 Module Main
     Public Configuration As maxCFG
     Public LocalIp As String = ""
+    Sub Main()
+        StartApplication()
+    End Sub
     <STAThread>
     Sub StartApplication()
         Dim cIpFirebird = CType(maxWinReg.csGetValue("UnidadePadrao"), String)

@@ -138,6 +138,7 @@ Public Class csReplicacaoDados
                                         bwAux.RunWorkerAsync()
                                     End Sub
         AddHandler tmrExecute.Tick, AddressOf Tick
+        AddHandler oRP.btConfig.Click, AddressOf Config
 
         AddHandler bwExecute.DoWork, AddressOf BackgroundWorker1_DoWork
         AddHandler bwExecute.RunWorkerCompleted, AddressOf BackgroundWorker1_RunWorkerCompleted

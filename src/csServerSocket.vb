@@ -43,9 +43,9 @@ Public Class csServerSocket
                 ' When Replication is Nothing, the reply stays "Desativado".
                 If oMain.Replication IsNot Nothing Then
                     If oMain.Replication.mxEnabled Then
-                        cRet = "Replicacao inativa"
-                    Else
                         cRet = "Replicacao ativa"
+                    Else
+                        cRet = "Replicacao inativa"
                     End If
                 End If
             Else
@@ -68,6 +68,7 @@ Public Class csServerSocket
     End Sub
 
     Private Sub bwPS2_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs)
+        tmPS2.Enabled = True
     End Sub
 
     Private Sub tmPS2_Tick(sender As Object, e As EventArgs)

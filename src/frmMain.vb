@@ -181,7 +181,7 @@ Public Class frmMain
             oTBL.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100 / oTBL.ColumnCount))
         Next
         For nRowStyle = 0 To oTBL.RowCount - 1
-            oTBL.RowStyles.Add(New ColumnStyle(SizeType.Percent, 100 / oTBL.RowCount))
+            oTBL.RowStyles.Add(New RowStyle(SizeType.Percent, 100 / oTBL.RowCount))
         Next
 
         For nCol = 0 To oTBL.ColumnCount - 1
