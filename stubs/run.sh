@@ -24,7 +24,7 @@ sql -c "ALTER ROLE postgres PASSWORD '$senha'"
 sql -c "ALTER ROLE maxrpl PASSWORD '$senha'"
 for db in cs_cardapio:postgres cs_replica:maxrpl; do
   if [ -z "$(sql -c "SELECT 1 FROM pg_database WHERE datname = '${db%:*}'")" ]; then
-    sql -c "CREATE DATABASE ${db%:*} OWNER ${db#*:}"
+    sql -c "CREATE DATABASE ${db%:*} OWNER ${db#*:} ENCODING 'UTF8' TEMPLATE template0"
     sql -d "${db%:*}" -c "SET ROLE ${db#*:}" -f stubs/db/schema.sql
   fi
 done

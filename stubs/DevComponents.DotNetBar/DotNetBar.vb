@@ -12,22 +12,43 @@ Public Enum eDotNetBarStyle
     StyleManagerControlled
 End Enum
 
+''' <summary>A colour of a style; changing it repaints the panel that the style belongs to.</summary>
 Public Class StyleColor
+    Private ReadOnly oOwner As Control
+    Private oColor As Color
+
+    Friend Sub New(oOwnerControl As Control)
+        oOwner = oOwnerControl
+    End Sub
+
     Public Property Color As Color
+        Get
+            Return oColor
+        End Get
+        Set(value As Color)
+            oColor = value
+            oOwner?.Invalidate()
+        End Set
+    End Property
 End Class
 
 ''' <summary>The colours, border, margin, alignment and font that a panel or its title is drawn with.</summary>
 Public Class PanelStyle
-    Public ReadOnly Property BackColor1 As New StyleColor
-    Public ReadOnly Property BackColor2 As New StyleColor
-    Public ReadOnly Property ForeColor As New StyleColor
-    Public ReadOnly Property BorderColor As New StyleColor
+    Public ReadOnly Property BackColor1 As StyleColor
+    Public ReadOnly Property BackColor2 As StyleColor
+    Public ReadOnly Property ForeColor As StyleColor
+    Public ReadOnly Property BorderColor As StyleColor
     Public Property Border As eBorderType
     Public Property BorderDashStyle As DashStyle
     Public Property GradientAngle As Integer
     Public Property MarginLeft As Integer
     Public Property Alignment As StringAlignment
     Public Property Font As Font
+
+    Friend Sub New(oOwner As Control)
+        BackColor1 = New StyleColor(oOwner) : BackColor2 = New StyleColor(oOwner)
+        ForeColor = New StyleColor(oOwner) : BorderColor = New StyleColor(oOwner)
+    End Sub
 
     Friend Sub Desenha(g As Graphics, r As Rectangle, cTexto As String, oFont As Font)
         If r.Width <= 0 OrElse r.Height <= 0 Then Return
@@ -59,7 +80,7 @@ End Class
 Public Class PanelEx
     Inherits Panel
 
-    Public ReadOnly Property Style As New PanelStyle
+    Public ReadOnly Property Style As New PanelStyle(Me)
     Public Property CanvasColor As Color
     Public Property ColorSchemeStyle As eDotNetBarStyle
 
@@ -83,7 +104,7 @@ End Class
 Public Class ExpandablePanel
     Inherits PanelEx
 
-    Public ReadOnly Property TitleStyle As New PanelStyle
+    Public ReadOnly Property TitleStyle As New PanelStyle(Me)
     Public Property ExpandButtonVisible As Boolean = True
 
     Public Property TitleHeight As Integer
