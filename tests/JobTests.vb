@@ -10,10 +10,11 @@ Public Class JobTests
         ResetDatabases()
         Using oFirstCopy As New maxConexao(, "csReplication")
             Assert.True(oFirstCopy.ExecuteSQL("SELECT 1"))
-            ' A copy that starts blocks in Application.Run; a refused one returns.
-            Dim thCopy As New Threading.Thread(AddressOf Main.StartApplication) With {.IsBackground = True}
-            thCopy.Start()
-            Assert.True(thCopy.Join(30000))
+            Using oCopy = Process.Start("mono", $"""{IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "csReplication.exe")}""")
+                Dim lRefused = oCopy.WaitForExit(30000)
+                If Not lRefused Then oCopy.Kill()
+                Assert.True(lRefused, "a second copy started")
+            End Using
         End Using
     End Sub
 
