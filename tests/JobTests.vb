@@ -33,7 +33,7 @@ Public Class JobTests
                   Assert.True(WaitFor(Function() IO.File.Exists(csUtilityFuncoes.cControl), 15))
 
                   Dim lAsked As Boolean
-                  AnswerDialogs(Sub(f) If f.GetType.Name = "MessageBoxForm" Then lAsked = ClickButton(f, "Yes"))
+                  AnswerDialogs(Sub(f) If f.GetType.Name = "MessageBoxForm" AndAlso ClickButton(f, "Yes") Then lAsked = True)
                   frm.Close()
                   Assert.True(lAsked)
               End Sub)
@@ -93,7 +93,7 @@ Public Class JobTests
                                         frm.ckAtivo.Checked = True
                                         frm.btOK.PerformClick()
                                     ElseIf f.GetType.Name = "MessageBoxForm" Then
-                                        lClosingMsg = ClickButton(f, "OK")
+                                        If ClickButton(f, "OK") Then lClosingMsg = True
                                     End If
                                 End Sub)
                   oRP.btConfig.PerformClick()
