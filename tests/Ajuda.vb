@@ -1,3 +1,5 @@
+Imports System.Drawing
+Imports System.Windows.Forms
 Imports System.Threading
 Imports maxUtilitarios.Componentes.BancoDados
 Imports maxUtilitarios.Componentes.Configuracoes

@@ -1,3 +1,4 @@
+Imports System.Windows.Forms
 Imports System.Net
 Imports maxUtilitarios.Componentes.BancoDados
 Imports maxUtilitarios.Componentes.Configuracoes

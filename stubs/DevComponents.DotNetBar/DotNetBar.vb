@@ -1,5 +1,7 @@
 ' Stand-in for DevComponents.DotNetBar, which the package registry here does not serve: plain
 ' WinForms controls with only the members that csReplication uses, drawing their text and colours.
+Imports System.Drawing
+Imports System.Windows.Forms
 Imports System.Drawing.Drawing2D
 
 Public Enum eBorderType

@@ -1,5 +1,7 @@
 ' Stand-in for Tulpep.NotificationWindow, which the package registry here does not serve: a small
 ' window at the screen's lower right that shows the title, text and image for Delay ms.
+Imports System.Drawing
+Imports System.Windows.Forms
 Public Class PopupNotifier
     Public Property TitleText As String
     Public Property ContentText As String

@@ -1,5 +1,6 @@
 ' Stand-in for the database layer of maxUtilitarios, the maker's own library, which cannot be had.
 ' It does the real work on PostgreSQL through Npgsql, with only the members that csReplication calls.
+Imports System.Data
 Imports System.Globalization
 Imports maxUtilitarios.Componentes.Configuracoes
 Imports maxUtilitarios.Extensoes

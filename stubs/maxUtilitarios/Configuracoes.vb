@@ -1,6 +1,7 @@
 ' Stand-in for the settings of maxUtilitarios, the maker's own library, which cannot be had: the
 ' settings file csReplication.ini beside the program, the registry, and the store's MXCTRCFI and
 ' MXCFGCFI tables.
+Imports System.Data
 Imports maxUtilitarios.Componentes.BancoDados
 
 Namespace Componentes

@@ -1,6 +1,8 @@
 ' Stand-in for the helpers of maxUtilitarios, the maker's own library, which cannot be had. The
 ' Windows event log is replaced by the plain text file csReplication.log beside the program, and
 ' user32's LockWindowUpdate by suspending the window's layout.
+Imports System.Data
+Imports System.Windows.Forms
 Imports System.IO
 Imports System.Net
 Imports System.Runtime.CompilerServices
