@@ -31,11 +31,11 @@ done
 dotnet build csReplication.slnx
 case "$1" in
   test)
-    xvfb-run -a mono "${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" \
+    xvfb-run -a -s "-ac -screen 0 1280x1024x24" mono "$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" \
       tests/bin/Debug/net48/csReplication.Tests.dll -parallel none ;;
   start)
     mono stubs/ApiReceiver/bin/Debug/net48/ApiReceiver.exe "$(sed -n 's/^API_REPLICACAO=//p' src/csReplication.ini | tr -d '\r')" &
     cd src/bin/Debug/net48
-    if [ -n "$DISPLAY" ]; then mono csReplication.exe; else xvfb-run -a mono csReplication.exe; fi
+    if [ -n "$DISPLAY" ]; then mono csReplication.exe; else xvfb-run -a -s "-ac -screen 0 1280x1024x24" mono csReplication.exe; fi
     kill %1 ;;
 esac
