@@ -78,13 +78,15 @@ Module Ajuda
 
     ''' <summary>Stops the timers of the processes started; the program never needs to, as closing it ends them.</summary>
     Private Sub EndProcesses()
-        For i = 1 To 5
-            For Each oRep In lstProcessos
-                For Each cTimer In {"tmrExecute", "tmrMonitor"}
-                    CType(GetType(csReplicacaoDados).GetField(cTimer, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(oRep), Windows.Forms.Timer).Stop()
-                Next
-            Next
-            WaitFor(Function() False, 1)
+        Dim oField = Function(cName As String, oRep As csReplicacaoDados) GetType(csReplicacaoDados).GetField(cName, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(oRep)
+        For Each oRep In lstProcessos
+            Dim bwExecute = CType(oField("bwExecute", oRep), System.ComponentModel.BackgroundWorker)
+            Dim lstRepTimers = {"tmrExecute", "tmrMonitor"}.Select(Function(c) CType(oField(c, oRep), Windows.Forms.Timer)).ToList
+            Do
+                lstRepTimers.ForEach(Sub(tm) tm.Stop())
+                WaitFor(Function() Not bwExecute.IsBusy, 30)
+                WaitFor(Function() False, 1)
+            Loop While lstRepTimers.Any(Function(tm) tm.Enabled)
         Next
         lstProcessos.Clear()
         lstTimers.ForEach(Sub(tm) tm.Dispose())

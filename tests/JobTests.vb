@@ -110,6 +110,7 @@ Public Class JobTests
     Public Sub Monitor_PostsTheStatusToTheApi()
         ResetDatabases(lTriggers:=True)
         Sql(Loja, "INSERT INTO MXPRDCFI (CFICODPRD) VALUES ('M')")
+        Dim cBody As String = Nothing
         Using oApi As New HttpListener
             oApi.Prefixes.Add(IO.File.ReadAllLines(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "csReplication.ini")).First(Function(c) c.StartsWith("API_REPLICACAO=")).Substring(15))
             oApi.Start()
@@ -118,12 +119,12 @@ Public Class JobTests
                       Dim oRP As csPanelService = Nothing
                       NewPanel(oRP).IniciarProcesso()
                       Assert.True(WaitFor(Function() tPost.IsCompleted, 15))
+                      cBody = New IO.StreamReader(tPost.Result.Request.InputStream).ReadToEnd()
+                      oApi.Stop()
                   End Sub)
-            Dim cBody = New IO.StreamReader(tPost.Result.Request.InputStream).ReadToEnd()
-            tPost.Result.Response.Close()
-            Assert.Contains("""serie"":""CS-000123""", cBody)
-            Assert.Contains("""replicaAtivo"":false", cBody)
-            Assert.Contains("""qtdeRegReplicar"":1.0", cBody)
         End Using
+        Assert.Contains("""serie"":""CS-000123""", cBody)
+        Assert.Contains("""replicaAtivo"":false", cBody)
+        Assert.Contains("""qtdeRegReplicar"":1.0", cBody)
     End Sub
 End Class

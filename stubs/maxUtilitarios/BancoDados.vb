@@ -73,8 +73,14 @@ Namespace Componentes.BancoDados
         Public Property mxTransMode As Boolean = True
         Public ReadOnly Property mxSqlConn As New maxSqlConn
         Private oConn As NpgsqlConnection
+        Private ReadOnly lNovo As Boolean
 
+        ''' <summary>
+        ''' The connection opens on first use. A new one (lNew) that mxOpen did not open is closed
+        ''' again after each command; any other stays open until mxClose or Dispose.
+        ''' </summary>
         Public Sub New(Optional nConnection As eConnection = eConnection.Local, Optional cAppName As String = "", Optional oOwner As Object = Nothing, Optional lNew As Boolean = False)
+            lNovo = lNew
             With maxConexaoParametros.Values(nConnection)
                 mxSqlConn.ConnectionString = $"Server={ .Host };Port={ .Port };Database={ .Database };ApplicationName={cAppName};User Id={ .User };Password={If(Empty(.Password), maxSTD.CS_SENHA, .Password)};"
             End With
@@ -103,6 +109,7 @@ Namespace Componentes.BancoDados
         Friend Function Executa(cSql As String, dt As System.Data.DataTable, ParamArray aValores() As Object) As Boolean
             mxErro = False
             mxErroMsg = ""
+            Dim lFechar = lNovo AndAlso Not mxIsConnected()
             Try
                 If Not mxIsConnected() Then mxOpen()
                 Using cmd As New NpgsqlCommand(cSql, oConn)
@@ -125,6 +132,8 @@ Namespace Componentes.BancoDados
                 Else
                     ShowMsg(ex.Message, False)
                 End If
+            Finally
+                If lFechar Then mxClose()
             End Try
             Return Not mxErro
         End Function
