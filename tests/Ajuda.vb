@@ -76,17 +76,20 @@ Module Ajuda
         lstProcessos.Add(oRep)
     End Sub
 
-    ''' <summary>Stops the timers of the processes started; the program never needs to, as closing it ends them.</summary>
+    ''' <summary>
+    ''' Stops the replication processes started; the program never needs to, as closing it ends
+    ''' them. Each timer is swapped for an idle one, so what a run still going restarts does nothing.
+    ''' </summary>
     Private Sub EndProcesses()
-        Dim oField = Function(cName As String, oRep As csReplicacaoDados) GetType(csReplicacaoDados).GetField(cName, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(oRep)
+        Dim oFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
         For Each oRep In lstProcessos
-            Dim bwExecute = CType(oField("bwExecute", oRep), System.ComponentModel.BackgroundWorker)
-            Dim lstRepTimers = {"tmrExecute", "tmrMonitor"}.Select(Function(c) CType(oField(c, oRep), Windows.Forms.Timer)).ToList
-            Do
-                lstRepTimers.ForEach(Sub(tm) tm.Stop())
-                WaitFor(Function() Not bwExecute.IsBusy, 30)
-                WaitFor(Function() False, 1)
-            Loop While lstRepTimers.Any(Function(tm) tm.Enabled)
+            For Each cTimer In {"tmrExecute", "tmrMonitor"}
+                Dim oField = GetType(csReplicacaoDados).GetField(cTimer, oFlags)
+                CType(oField.GetValue(oRep), Windows.Forms.Timer).Stop()
+                oField.SetValue(oRep, New Windows.Forms.Timer)
+            Next
+            Dim bwExecute = CType(GetType(csReplicacaoDados).GetField("bwExecute", oFlags).GetValue(oRep), System.ComponentModel.BackgroundWorker)
+            WaitFor(Function() Not bwExecute.IsBusy, 30)
         Next
         lstProcessos.Clear()
         lstTimers.ForEach(Sub(tm) tm.Dispose())
