@@ -46,7 +46,7 @@ Module Ajuda
     ''' Runs the action on the one UI thread of the tests (Mono's WinForms posts every worker's
     ''' completion to the first UI thread), then stops the replication processes it started.
     ''' </summary>
-    Public Sub RunUI(oAction As Action, Optional nSeconds As Integer = 120)
+    Public Sub RunUI(oAction As Action)
         If oUI Is Nothing Then
             oUI = New Thread(Sub()
                                  SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
@@ -68,7 +68,7 @@ Module Ajuda
                       EndProcesses()
                       oFim.Set()
                   End Sub)
-        If Not oFim.Wait(nSeconds * 1000) Then Throw New TimeoutException("The program's thread did not end.")
+        If Not oFim.Wait(120000) Then Throw New TimeoutException("The program's thread did not end.")
         If oErro IsNot Nothing Then Throw New Exception(oErro.Message, oErro)
     End Sub
 
