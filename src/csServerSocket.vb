@@ -19,7 +19,7 @@ Public Class csServerSocket
     Dim clientSocket As System.Net.Sockets.Socket
 	Dim serverSocket As System.Net.Sockets.Socket
 	Dim html As String = "<html><head><title>Web Server Test</title></head><body>{0}</body></html>"
-	Dim htmlHeader As String = "HTTP/1.0 200 OK" & ChrW(13) & ChrW(10) & "Server: WebServer 1.0" & ChrW(13) & ChrW(10) & "Content-Length: {0}Content-Type: text/html" & ChrW(13) & ChrW(10) & ChrW(13) & ChrW(10)
+	Dim htmlHeader As String = "HTTP/1.0 200 OK" & ChrW(13) & ChrW(10) & "Server: WebServer 1.0" & ChrW(13) & ChrW(10) & "Content-Length: {0}" & ChrW(13) & ChrW(10) & "Content-Type: text/html" & ChrW(13) & ChrW(10) & ChrW(13) & ChrW(10)
 	Dim htmlByte() As Byte = Nothing
     Dim cRet As String = ""
 
@@ -57,12 +57,12 @@ Public Class csServerSocket
         End Try
 
         Dim cHtml = htmlHeader & " " & String.Format(html, cRet)
-        cHtml = String.Format(cHtml, cHtml.Length)
+        cHtml = String.Format(cHtml, cHtml.Length - htmlHeader.Length)
         htmlByte = System.Text.Encoding.ASCII.GetBytes(cHtml)
-        ' Seems like all browsers want the header in the content length, so I add it.
         clientSocket.Send(htmlByte, 0, htmlByte.Length, SocketFlags.DontRoute)
         ' This will disconnect from the client and make the browser fill the page.
         clientSocket.Disconnect(False)
+        clientSocket.Close()
 
         clientSocket = Nothing
     End Sub

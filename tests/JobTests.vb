@@ -49,9 +49,11 @@ Public Class JobTests
                   Call New csServerSocket("127.0.0.1", frm).IniciarProcesso()
                   For Each oCase In {("Replica", True, "Replicacao ativa"), ("Replica", False, "Replicacao inativa"), ("Outra", False, "Chave invalida.")}
                       maxSTD.mxIntegraReplicacao_Ativo = oCase.Item2
-                      Dim tReply = Task.Run(Function() New WebClient().DownloadString($"http://127.0.0.1:4040/{oCase.Item1}"))
+                      Dim oClient As New WebClient
+                      Dim tReply = Task.Run(Function() oClient.DownloadString($"http://127.0.0.1:4040/{oCase.Item1}"))
                       Assert.True(WaitFor(Function() tReply.IsCompleted, 10), $"no reply to /{oCase.Item1}")
                       Assert.Contains($"<body>{oCase.Item3}</body>", tReply.Result)
+                      Assert.Equal("text/html", oClient.ResponseHeaders("Content-Type"))
                   Next
               End Sub)
     End Sub
