@@ -43,9 +43,9 @@ Module Main
             If oLoja.Host.Contains("\") Then oLoja.Host = oLoja.Host.Split("\"c)(0)
         End If
 
-        ' LocalIp is the first local address found inside Host. It stays "" when none matches.
+        ' LocalIp is the local address that Host names. It stays "" when none matches.
         For nIp = 0 To aMyIps.Length - 1
-            If oLoja.Host.Contains(aMyIps(nIp)) Then
+            If oLoja.Host = aMyIps(nIp) Then
                 LocalIp = aMyIps(nIp)
                 Exit For
             End If
