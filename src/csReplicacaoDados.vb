@@ -47,6 +47,7 @@ Public Class csReplicacaoDados
 
     Private bwExecute As System.ComponentModel.BackgroundWorker
     Private bwAux As System.ComponentModel.BackgroundWorker
+    Private bwMonitor As System.ComponentModel.BackgroundWorker
 
     Private lIniciado As Boolean
     Private nIntervalo As Integer
@@ -92,10 +93,11 @@ Public Class csReplicacaoDados
             If Not lProcessoAtivo Then EnviarNotificacao(cMsgAlerta, oRP.mxHeader)
         Else
             ' Passing Me skips the closing message, and False leaves the stored flag alone. Both
-            ' timers keep running so the panel notices when replication is switched back on.
+            ' timers keep running so the panel notices when replication is switched back on; a
+            ' report still running restarts the monitor itself when it completes.
             EncerrarProcesso(Me, False)
             tmrExecute.Start()
-            tmrMonitor.Start()
+            If bwMonitor Is Nothing OrElse Not bwMonitor.IsBusy Then tmrMonitor.Start()
         End If
 
         lProcessoAtivo = maxSTD.mxIntegraReplicacao_Ativo
@@ -128,14 +130,14 @@ Public Class csReplicacaoDados
         AddHandler tmrMonitor.Tick, Sub()
                                         tmrMonitor.Stop()
 
-                                        Dim bwAux = New System.ComponentModel.BackgroundWorker
-                                        AddHandler bwAux.DoWork, Sub() AtualizaAPI()
-                                        AddHandler bwAux.RunWorkerCompleted,
+                                        bwMonitor = New System.ComponentModel.BackgroundWorker
+                                        AddHandler bwMonitor.DoWork, Sub() AtualizaAPI()
+                                        AddHandler bwMonitor.RunWorkerCompleted,
                                             Sub()
                                                 tmrMonitor.Start()
                                             End Sub
 
-                                        bwAux.RunWorkerAsync()
+                                        bwMonitor.RunWorkerAsync()
                                     End Sub
         AddHandler tmrExecute.Tick, AddressOf Tick
         AddHandler oRP.btConfig.Click, AddressOf Config
@@ -475,7 +477,7 @@ Finalizar:
                     ' statements applied.
                     oConnRepli.mxClose()
                     oConnRepli.mxOpen()
-                    Dim lstSql = cSqlAll.ToString.Split(";"c)
+                    Dim lstSql = Text.RegularExpressions.Regex.Split(cSqlAll.ToString, ";(?=(?:[^']*'[^']*')*[^']*$)")
                     For Each cCmdSql In lstSql
                         If cCmdSql.StartsWith("INSERT") Then
                             cCmdSql = rplInsertToUpdate(cCmdSql)
@@ -542,7 +544,8 @@ Finalizar:
         cFields = cFields.Substring(0, cFields.Length - 1)
         cValues = cValues.Substring(0, cValues.Length - 1)
         Dim aFields As String() = cFields.Split(","c)
-        Dim aValues As String() = cValues.Split(","c)
+        ' Commas inside quoted text do not separate values.
+        Dim aValues As String() = Text.RegularExpressions.Regex.Split(cValues, ",(?=(?:[^']*'[^']*')*[^']*$)")
 
         cRet = aParts(0).Replace("INSERT INTO", "UPDATE")
         cRet += "CFI SET "

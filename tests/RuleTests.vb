@@ -16,8 +16,8 @@ Public Class RuleTests
     Public Sub DuplicateKeyOnTheReplica_BecomesAnUpdate()
         ResetDatabases(lTriggers:=True, lAtivo:=True)
         Sql(Replica, "INSERT INTO MXPRDCFI (CFICODPRD, CFIDESPRD, SR_RECNO) VALUES ('X', 'Antigo', 1)")
-        Sql(Loja, "INSERT INTO MXPRDCFI (CFICODPRD, CFIDESPRD) VALUES ('A', 'Novo')")
-        Replicate(Sub() Assert.Equal("A Novo", Sql(Replica, "SELECT CFICODPRD || ' ' || CFIDESPRD FROM MXPRDCFI WHERE SR_RECNO = 1")))
+        Sql(Loja, "INSERT INTO MXPRDCFI (CFICODPRD, CFIDESPRD) VALUES ('A', 'Novo, 1; 2')")
+        Replicate(Sub() Assert.Equal("A Novo, 1; 2", Sql(Replica, "SELECT CFICODPRD || ' ' || CFIDESPRD FROM MXPRDCFI WHERE SR_RECNO = 1")))
     End Sub
 
     <Fact>
