@@ -44,8 +44,8 @@ Public Class frmMain
 
         ' The "*" characters are removed from LocalIp before it is used as the socket address.
         oSS = New csServerSocket(LocalIp.Replace("*", ""), Me)
-        FormataPainel2()
-        ' This must run after FormataPainel2, because GetPanel reads the cells of oTBL.
+        FormataPainel()
+        ' This must run after FormataPainel, because GetPanel reads the cells of oTBL.
         CriaServicos()
 
         Me.Controls.Add(oTBL)
@@ -88,7 +88,7 @@ Public Class frmMain
         If maxSTD.USA_REPLICACAO Then Replication.IniciarProcesso()
     End Sub
 
-    Private Sub Form1_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resize
+    Private Sub frmMain_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resize
         If (Not mxNotificacao Is Nothing) Then
             mxNotificacao.Tag = Me.WindowState
         End If
@@ -99,7 +99,7 @@ Public Class frmMain
         End If
     End Sub
 
-    Private Sub Form1_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
+    Private Sub frmMain_FormClosed(sender As Object, e As FormClosedEventArgs) Handles Me.FormClosed
         If maxSTD.USA_REPLICACAO Then Replication.EncerrarProcesso(Me)
         mxSleep(3000)
         ' The timer stops before the control file is deleted, so a later tick cannot write the
@@ -118,7 +118,7 @@ Public Class frmMain
 
     ''' <summary>
     ''' Returns the first cell panel with no child controls, or Nothing when every cell is in use.
-    ''' Every cell must hold a control, which FormataPainel2 ensures.
+    ''' Every cell must hold a control, which FormataPainel ensures.
     ''' </summary>
     Private Function GetPanel() As Panel
         For nRow = 0 To oTBL.RowCount - 1
@@ -141,7 +141,7 @@ Public Class frmMain
         If maxSTD.USA_REPLICACAO Then Replication = New csReplicacaoDados(GetPanel)
     End Sub
 
-    Private Sub FormataPainel2()
+    Private Sub FormataPainel()
         oTBL = New TableLayoutPanel() With {.Dock = DockStyle.Fill,
                                             .BackColor = DefColor()}
         oTBL.Margin = New Padding(0)
