@@ -13,17 +13,17 @@ Public Class csServerSocket
 
     Dim oMain As frmMain
 
-    Dim bwPS2 As BackgroundWorker
-    Dim tmPS2 As Timer
+    Dim bwRequest As BackgroundWorker
+    Dim tmRequest As Timer
 
     Dim clientSocket As System.Net.Sockets.Socket
 	Dim serverSocket As System.Net.Sockets.Socket
 	Dim html As String = "<html><head><title>Web Server Test</title></head><body>{0}</body></html>"
-	Dim htmlHeader As String = "HTTP/1.0 200 OK" & ChrW(13) & ChrW(10) & "Server: WebServer 1.0" & ChrW(13) & ChrW(10) & "Content-Length: {0}" & ChrW(13) & ChrW(10) & "Content-Type: text/html" & ChrW(13) & ChrW(10) & ChrW(13) & ChrW(10)
+	Dim htmlHeader As String = "HTTP/1.0 200 OK" & vbCrLf & "Server: WebServer 1.0" & vbCrLf & "Content-Length: {0}" & vbCrLf & "Content-Type: text/html" & vbCrLf & vbCrLf
 	Dim htmlByte() As Byte = Nothing
     Dim cRet As String = ""
 
-    Private Sub bwPS2_DoWork(sender As Object, e As DoWorkEventArgs)
+    Private Sub bwRequest_DoWork(sender As Object, e As DoWorkEventArgs)
         cRet = "Desativado"
 
         clientSocket = serverSocket.Accept()
@@ -33,7 +33,7 @@ Public Class csServerSocket
             Dim cTokRec As String
 
             ' The buffer holds 1025 bytes and is read once, so a longer request is cut off.
-            clientSocket.Receive(receivedBytes, receivedBytes.Length, 0)
+            clientSocket.Receive(receivedBytes, receivedBytes.Length, SocketFlags.None)
 
             cTokRec = Encoding.ASCII.GetString(receivedBytes)
 
@@ -67,16 +67,16 @@ Public Class csServerSocket
         clientSocket = Nothing
     End Sub
 
-    Private Sub bwPS2_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs)
-        tmPS2.Enabled = True
+    Private Sub bwRequest_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs)
+        tmRequest.Enabled = True
     End Sub
 
-    Private Sub tmPS2_Tick(sender As Object, e As EventArgs)
+    Private Sub tmRequest_Tick(sender As Object, e As EventArgs)
         ' The timer is disabled before the worker starts, because RunWorkerAsync throws if the
         ' worker is still busy.
-        tmPS2.Enabled = False
+        tmRequest.Enabled = False
 
-        bwPS2.RunWorkerAsync()
+        bwRequest.RunWorkerAsync()
     End Sub
 
     Public Sub New(cIP As String, oForm As Form)
@@ -99,15 +99,15 @@ Public Class csServerSocket
     Public Sub IniciarProcesso()
         ' Under a debugger the listener is never served.
         If Not Debugger.IsAttached Then
-            tmPS2 = New Timer
-            bwPS2 = New BackgroundWorker()
+            tmRequest = New Timer
+            bwRequest = New BackgroundWorker()
 
-            tmPS2.Interval = 1000
-            AddHandler tmPS2.Tick, AddressOf tmPS2_Tick
-            AddHandler bwPS2.DoWork, AddressOf bwPS2_DoWork
-            AddHandler bwPS2.RunWorkerCompleted, AddressOf bwPS2_RunWorkerCompleted
+            tmRequest.Interval = 1000
+            AddHandler tmRequest.Tick, AddressOf tmRequest_Tick
+            AddHandler bwRequest.DoWork, AddressOf bwRequest_DoWork
+            AddHandler bwRequest.RunWorkerCompleted, AddressOf bwRequest_RunWorkerCompleted
 
-            tmPS2.Start()
+            tmRequest.Start()
         End If
     End Sub
 End Class
