@@ -10,11 +10,11 @@ Module Main
     End Sub
     <STAThread>
     Sub StartApplication()
-        Dim cIpFirebird = CType(maxWinReg.csGetValue("UnidadePadrao"), String)
-        Dim cNBDFireBird = CType(maxWinReg.csGetValue("BDPadrao"), String)
+        Dim cIpLoja = CType(maxWinReg.csGetValue("UnidadePadrao"), String)
+        Dim cBDLoja = CType(maxWinReg.csGetValue("BDPadrao"), String)
         ' When the registry values are empty, a local host and a default database are used.
-        cIpFirebird = vDef(cIpFirebird, "127.0.0.1")
-        cNBDFireBird = vDef(cNBDFireBird, "cs_cardapio")
+        cIpLoja = vDef(cIpLoja, "127.0.0.1")
+        cBDLoja = vDef(cBDLoja, "cs_cardapio")
 
         Dim aMyIps = GetIpInterno()
 
@@ -23,17 +23,17 @@ Module Main
             aAdd(aMyIps, "localhost")
         End If
 
-        Dim oLoja As BancoDados.maxConexaoParametros.Loja = CType(BancoDados.maxConexaoParametros.Values(0), BancoDados.maxConexaoParametros.Loja)
+        Dim oLoja As BancoDados.maxConexaoParametros.Loja = CType(BancoDados.maxConexaoParametros.Values(BancoDados.eConnection.Local), BancoDados.maxConexaoParametros.Loja)
         With oLoja
             ' For "key=value", only the text after the first "=" is kept.
             .Host = If(
-            cIpFirebird.Contains("="),
-            cIpFirebird.Split("="c)(1),
-            cIpFirebird)
+            cIpLoja.Contains("="),
+            cIpLoja.Split("="c)(1),
+            cIpLoja)
             .Database = If(
-            cNBDFireBird.Contains("="),
-            cNBDFireBird.Split("="c)(1),
-            cNBDFireBird)
+            cBDLoja.Contains("="),
+            cBDLoja.Split("="c)(1),
+            cBDLoja)
         End With
 
         ' A UNC path such as \\server\share is reduced to "server". Host must be at least two
