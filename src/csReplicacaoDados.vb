@@ -15,7 +15,7 @@ Public Class csReplicacaoDados
     Private cMsgAlerta As String = "Processo 'replicação de dados'"
 
     ''' <summary>
-    ''' Operation codes stored in CFIOPERPL; Execute matches the same letters as literals.
+    ''' Operation codes stored in CFIOPERPL.
     ''' </summary>
     Private Structure OPERPL
         Public Const Insert As String = "I"
@@ -62,11 +62,11 @@ Public Class csReplicacaoDados
     Private cConn_REPLIC_Ok As String = Nothing
     '---
 
-    Private Sub BackgroundWorker1_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs)
+    Private Sub bwExecute_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs)
         Execute(e.Argument)
     End Sub
 
-    Private Sub BackgroundWorker1_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
+    Private Sub bwExecute_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
         oRP.ToolStripStatusLabel1.Text = ""
         tmrExecute.Start()
     End Sub
@@ -142,8 +142,8 @@ Public Class csReplicacaoDados
         AddHandler tmrExecute.Tick, AddressOf Tick
         AddHandler oRP.btConfig.Click, AddressOf Config
 
-        AddHandler bwExecute.DoWork, AddressOf BackgroundWorker1_DoWork
-        AddHandler bwExecute.RunWorkerCompleted, AddressOf BackgroundWorker1_RunWorkerCompleted
+        AddHandler bwExecute.DoWork, AddressOf bwExecute_DoWork
+        AddHandler bwExecute.RunWorkerCompleted, AddressOf bwExecute_RunWorkerCompleted
 
         Owner.Controls.Add(oRP)
 
@@ -289,24 +289,23 @@ Public Class csReplicacaoDados
                 Dim lErrInsert As Boolean = False
                 Dim cRecAll As String = "" 'Registros que serão atualizados
                 Dim cSqlAll As New Text.StringBuilder 'Sql para atualizar a central
-                Dim lstCFIRecnoImage As Generic.List(Of String) = New Generic.List(Of String) 'Lista dos registros do 
+                Dim lstCFIRecnoImage As Generic.List(Of String) = New Generic.List(Of String) 'Lista dos registros das imagens para atualizar CFIBINIMA
                 Dim lstExcluirFields As Generic.List(Of String) = New Generic.List(Of String) From {"CFIESPLIS"}
-                'Imagens para atualizar CFIBINIMA
                 Dim cSqlExecute As String = ""
-                Dim nAux As Long = 0
-                Dim cSqlModle As String = ""
-                ' Must run after cSqlModle is assigned from mxUnlock, because that assignment
+                Dim nQtdRegistros As Long = 0
+                Dim cSqlMod As String = ""
+                ' Must run after cSqlMod is assigned from mxUnlock, because that assignment
                 ' would drop the appended statement. CFIESPLIS is left out of Repl_Field and sent
                 ' here after ChrDosToWin, with single quotes removed.
                 Dim AppendListStatus As Action = Sub()
                                                      Dim cVal = ChrDosToWin(DadMod.mxFieldValue("CFIESPLIS").ToString).Replace("'", "")
-                                                     cSqlModle += $";UPDATE MXLISCFI SET CFIESPLIS = '{cVal}' WHERE {cKey};"
+                                                     cSqlMod += $";UPDATE MXLISCFI SET CFIESPLIS = '{cVal}' WHERE {cKey};"
                                                  End Sub
 
                 Try
                     Dim cSqlAux As String = ""
                     While Not Dad.mxEof AndAlso Not lErrInsert
-                        cSqlModle = ""
+                        cSqlMod = ""
                         cModCod = CStr(Dad.mxFieldValue("CFITABRPL"))
                         If dicModFields.ContainsKey(cModCod) Then
                             cFields = dicModFields(cModCod)
@@ -321,27 +320,27 @@ Public Class csReplicacaoDados
                         DadMod.mxOpenQuery(cModCod.Substring(2, 3), cSqlIns)
 
                         Select Case Dad.mxFieldValue("CFIOPERPL")
-                            Case "I", "U"
+                            Case OPERPL.Insert, OPERPL.Update
                                 'aqui eu tenho que verificar se está full
                                 If Not ContemDados(DadMod.mxRetTable) Then Exit Select
                                 DadRep.mxOpenQuery(cModCod.Substring(2, 3), "SELECT * FROM <MOD> LIMIT 0".Replace("<MOD>", cModCod))
                                 If cModCod = "MXLISCFI" Then
                                     DadRep.mxGrava_ESTLIS = True
                                 End If
-                                If Dad.mxFieldValue("CFIOPERPL") = "I" Then
+                                If Dad.mxFieldValue("CFIOPERPL") = OPERPL.Insert Then
                                     DadRep.Repl_Field(DadMod.mxRetRow, True, False, lstExcluirFields, True)
                                     DadRep.setRecnoReplicacao(CLng(DadMod.mxRetRow("SR_RECNO")))
-                                    cSqlModle = DadRep.mxUnlock("")
+                                    cSqlMod = DadRep.mxUnlock("")
                                     If cModCod = "MXLISCFI" Then
                                         AppendListStatus.Invoke()
                                     End If
                                     ' The current record is appended to cSqlAll only after this
                                     ' call, so a flush here sends the records gathered before it.
-                                    If Not rpl_Execute(pnLog, cRecAll, cSqlAll, nAux, nQtdProc, False) Then
+                                    If Not rpl_Execute(pnLog, cRecAll, cSqlAll, nQtdRegistros, nQtdProc, False) Then
                                         lErrInsert = True
                                         Exit While
                                     End If
-                                ElseIf Dad.mxFieldValue("CFIOPERPL") = "U" Then
+                                ElseIf Dad.mxFieldValue("CFIOPERPL") = OPERPL.Update Then
                                     ' The LIMIT 0 query leaves an empty table with the replica's
                                     ' columns, and a new row is added so mxUnlock has a row to
                                     ' build the statement from.
@@ -349,55 +348,55 @@ Public Class csReplicacaoDados
                                     DadRep.mxRetTable.Rows.Add(DadRep.mxRetRow)
                                     DadRep.Repl_Field(DadMod.mxRetRow, False, False, lstExcluirFields, True)
 
-                                    cSqlModle = DadRep.mxUnlock("")
+                                    cSqlMod = DadRep.mxUnlock("")
                                     ' Only the text before the first WHERE from mxUnlock is kept,
                                     ' and the target becomes the source SR_RECNO. The statement
                                     ' must contain WHERE or Substring fails.
-                                    cSqlModle = cSqlModle.Substring(0, cSqlModle.IndexOf("WHERE")) + $" WHERE {cKey}"
+                                    cSqlMod = cSqlMod.Substring(0, cSqlMod.IndexOf("WHERE")) + $" WHERE {cKey}"
                                     If cModCod = "MXLISCFI" Then
                                         AppendListStatus.Invoke()
                                     End If
-                                    If Not rpl_Execute(pnLog, cRecAll, cSqlAll, nAux, nQtdProc, False) Then
+                                    If Not rpl_Execute(pnLog, cRecAll, cSqlAll, nQtdRegistros, nQtdProc, False) Then
                                         lErrInsert = True
                                         Exit While
                                     End If
                                 End If
 
-                            Case "D"
-                                cSqlModle = "DELETE FROM <MOD> WHERE <KEY>".Replace("<MOD>", cModCod).Replace("<KEY>", cKey)
-                                If Not rpl_Execute(pnLog, cRecAll, cSqlAll, nAux, nQtdProc, False) Then
+                            Case OPERPL.Delete
+                                cSqlMod = "DELETE FROM <MOD> WHERE <KEY>".Replace("<MOD>", cModCod).Replace("<KEY>", cKey)
+                                If Not rpl_Execute(pnLog, cRecAll, cSqlAll, nQtdRegistros, nQtdProc, False) Then
                                     lErrInsert = True
                                     Exit While
                                 End If
                             ' No flush here; the TRUNCATE goes out with the next flush.
-                            Case "T"
-                                cSqlModle = $"TRUNCATE {cModCod}"
-                            ' cSqlModle stays empty, so only a bare ";" is added and the change is
+                            Case OPERPL.Truncate
+                                cSqlMod = $"TRUNCATE {cModCod}"
+                            ' cSqlMod stays empty, so only a bare ";" is added and the change is
                             ' still marked processed.
                             Case Else
                                 SetWinLog("csReplicaService", $"csReplicação - REGISTRO NÃO ENCONTRADO [{cModCod} / {cKey}]", EventLogEntryType.Information)
                         End Select
 
                         'Captura os recnos que deverão ser atualizados as imagens
-                        If cModCod = "MXIMACFI" AndAlso Not {"D", "T"}.Contains(CStr(Dad.mxFieldValue("CFIOPERPL"))) AndAlso Not lErrInsert Then
+                        If cModCod = "MXIMACFI" AndAlso Not {OPERPL.Delete, OPERPL.Truncate}.Contains(CStr(Dad.mxFieldValue("CFIOPERPL"))) AndAlso Not lErrInsert Then
                             lstCFIRecnoImage.Add(Dad.mxFieldValue("SR_RECNO").ToString)
                         End If
                         cRecAll = strJoin(cRecAll, Dad.mxFieldValue("SR_RECNO").ToString, ",", True, False, False)
                         'Tratamento de exceção
-                        If Not (cModCod = "MXRFSCFI" AndAlso cSqlModle = cSqlAux) Then
-                            cSqlAll.Append($"{cSqlModle};")
+                        If Not (cModCod = "MXRFSCFI" AndAlso cSqlMod = cSqlAux) Then
+                            cSqlAll.Append($"{cSqlMod};")
                         End If
 
                         If cModCod = "MXRFSCFI" Then
-                            cSqlAux = cSqlModle
+                            cSqlAux = cSqlMod
                         End If
 
-                        nAux += 1
+                        nQtdRegistros += 1
                         Dad.mxSkip(1)
                     End While
 
                     If Not lErrInsert Then
-                        rpl_Execute(pnLog, cRecAll, cSqlAll, nAux, nQtdProc, True)
+                        rpl_Execute(pnLog, cRecAll, cSqlAll, nQtdRegistros, nQtdProc, True)
                         'Verifica se existe imagem para ser incluída
                         If lstCFIRecnoImage.Count > 0 Then
                             ' Only insert changes get their image copied. The binary is read as
@@ -456,15 +455,15 @@ Finalizar:
     '02/12/2020 - Quando vai pra central tem que limpar a string e jogar tudo pra uma linha só. Isso porque no replicador
     'não aceita passar multiplas linhas com quebras de comando, ela interpreta cada linha como um comando sql. Jogando
     'tudo numa linha só, tem-se transação completa.
-    Private Function rpl_Execute(ByRef pnLog As csPanelService, ByRef cRecAll As String, cSqlAll As Text.StringBuilder, nAux As Long, nQtdProc As Integer, Optional lForceExecute As Boolean = False)
+    Private Function rpl_Execute(ByRef pnLog As csPanelService, ByRef cRecAll As String, cSqlAll As Text.StringBuilder, nQtdRegistros As Long, nQtdProc As Integer, Optional lForceExecute As Boolean = False)
         ' cRecAll is ByRef and cSqlAll is a shared StringBuilder, so clearing them here also
-        ' clears the caller's batch. nAux is a copy and is not reset. The parameter nQtdProc hides
-        ' the field, which is why the field is set through Me.
+        ' clears the caller's batch. nQtdRegistros is a copy and is not reset. The parameter
+        ' nQtdProc hides the field, which is why the field is set through Me.
         Dim lOk As Boolean = True
-        ' Flushes when nAux is a whole multiple of nQtdProc. With nQtdProc 100 that is at nAux 100
-        ' or 200, and with nQtdProc 1 it is at every nAux above 0. lForceExecute sends whatever
-        ' remains. Nothing runs while cSqlAll is empty.
-        If (lForceExecute OrElse (nAux > 0 AndAlso nAux / nQtdProc = Math.Round(nAux / nQtdProc, 0))) AndAlso cSqlAll.Length > 0 Then
+        ' Flushes when nQtdRegistros is a whole multiple of nQtdProc. With nQtdProc 100 that is at
+        ' nQtdRegistros 100 or 200, and with nQtdProc 1 it is at every nQtdRegistros above 0.
+        ' lForceExecute sends whatever remains. Nothing runs while cSqlAll is empty.
+        If (lForceExecute OrElse (nQtdRegistros > 0 AndAlso nQtdRegistros / nQtdProc = Math.Round(nQtdRegistros / nQtdProc, 0))) AndAlso cSqlAll.Length > 0 Then
             Dim cErrMsg As String = ""
             Try
                 lOk = oConnRepli.ExecuteSQL("BEGIN TRANSACTION;" & cSqlAll.ToString & "COMMIT", cErrMsg, 0)
@@ -506,7 +505,7 @@ Finalizar:
                     oConnLocal.ExecuteSQL($"UPDATE MXRPLCFI SET CFISTARPL = '{STARPL.Processado}', CFIDTPRPL = TO_CHAR(NOW(),'DD/MM/YYYY HH24:MI:SS') WHERE SR_RECNO IN ({cRecAll})", "", 0)
                     cRecAll = ""
                     cSqlAll.Clear()
-                    pnLog.AddMsg($"{nAux} Registros atualizados.", Nothing)
+                    pnLog.AddMsg($"{nQtdRegistros} Registros atualizados.", Nothing)
                     Me.nQtdProc = nQtdEnviar
 
                 Else
@@ -605,10 +604,10 @@ Finalizar:
             ' Only dictionary entries with CFISTADIC = '2' are used.
             oConnLocal.ExecuteSQL($"SELECT CFITIPDIC, CFITAMDIC,CFIDECDIC FROM MXDICCFI WHERE CFISTADIC = '2' AND CFINOMDIC = '{cCodDic}'", dr)
             If dr IsNot Nothing Then
-                Dim [cType] As String = dr("CFITIPDIC").ToString.Trim
+                Dim cTipo As String = dr("CFITIPDIC").ToString.Trim
                 Dim cErr As String = ""
                 ' Types other than C, N, D, M and B add no column.
-                Select Case [cType]
+                Select Case cTipo
                     Case "C"
                         oConnRepli.ExecuteSQL($"alter table {cTabMod} add column {cCodDic} varchar({dr("CFITAMDIC")}) not null default ''", cErr, 0)
                     Case "N"
@@ -669,9 +668,9 @@ Finalizar:
 
     Private Sub bwAux_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs)
         oRP.ToolStripStatusLabel1.Text = ""
-        ShowMsg("Configuração do processo de replicação concluído." + Chr(13) + Chr(10) +
-                        "Agora faça o backup da sua base de dados e a restaure" + Chr(13) + Chr(10) +
-                        "no servidor remoto indicado." + Chr(13) + Chr(10) +
+        ShowMsg("Configuração do processo de replicação concluído." + vbCrLf +
+                        "Agora faça o backup da sua base de dados e a restaure" + vbCrLf +
+                        "no servidor remoto indicado." + vbCrLf +
                         "Após isso a replicação poderá ser ativada.", False)
 
 
@@ -689,7 +688,7 @@ Finalizar:
         Dim dtCtr As DataTable = Nothing
         Dim dtEMR As DataTable = Nothing
         Dim dtRepli As DataTable = Nothing
-        Dim nQtdRegDivergetes As Short = 0
+        Dim nQtdRegDivergentes As Short = 0
 
         'Controle interno
         Dim oConn1 = New maxConexao(eConnection.Local, "AtualizaApiMonitor", Nothing, True)
@@ -704,7 +703,7 @@ Finalizar:
         ' databases.
         If dtEMR.ContemDados AndAlso dtRepli.ContemDados Then
             If dtEMR(0)("QTD") <> dtRepli(0)("QTD") Then
-                nQtdRegDivergetes = 1
+                nQtdRegDivergentes = 1
             End If
         End If
 
@@ -716,7 +715,7 @@ Finalizar:
         Dadt.Add("qtdeRegReplicar", Val(dtCtr(0)("TXT")))
         Dadt.Add("dhUltReplicacao", dtCtr(1)("TXT"))
         Dadt.Add("dhUltAtualizacao", dtCtr(2)("TXT"))
-        Dadt.Add("qtdeTabsRegsDivergentes", nQtdRegDivergetes)
+        Dadt.Add("qtdeTabsRegsDivergentes", nQtdRegDivergentes)
         Dadt.Add("qtdeTabsValoressDivergentes", 0)
 
         cnt.mxEnviarDadosReplicacao(Dadt)
