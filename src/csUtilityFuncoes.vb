@@ -133,7 +133,7 @@ Module csUtilityFuncoes
             ' With /SID the lock file is skipped entirely.
             If Not csConfParametro("/SID") Then
                 ' ---------
-                ' Se n!o estiver cancelando...
+                ' Se não estiver cancelando...
                 cFile = String.Format("MXUTI{0}.CNX", StrZero(maxCFG.CFINLJCTR, 3))
 
                 ' If the file still exists after the delete attempt, another copy is treated as
